@@ -308,7 +308,7 @@ Public Class AeroToolTip
         Fsh.Text = Title
         Fsh.TEnd.Interval = EndDelay
         If Image <> ImageMode.CustomImage Then
-            Fsh.P1.Image = DialogIcons.GetImage(Image)
+            Fsh.P1.Image = GetImage(Image)
         Else
             Fsh.P1.Image = CustomImage
         End If
