@@ -134,6 +134,7 @@ Public Class AeroToolTip
         FrmHyperAero.SpeedOfFade2 = SpeedOfFade2
         FrmHyperAero.CustomSound = CustomSound
         FrmHyperAero.CustomSoundLocation = CustomSoundLocation
+        FrmHyperAero.StartSoundMode = StartSoundMode
         FrmHyperAero.RightToLeftLayout = RightToLeft
         If RightToLeft Then
             Fsh.RightLeft = System.Windows.Forms.RightToLeft.Yes
@@ -257,7 +258,7 @@ Public Class AeroToolTip
         ToolTips.Remove(Control.Name)
     End Sub
     Private Sub Controls_MouseEnter(sender As Object, e As System.EventArgs)
-        If Fsh.AeroEnabled Then
+        If AeroEnabled Then
             DelayTimer.Enabled = True
         Else
             UpdateOldToolTip()
@@ -268,7 +269,7 @@ Public Class AeroToolTip
         CurrentName = sender.name
     End Sub
     Private Sub Controls_MouseLeave(sender As Object, e As System.EventArgs)
-        If Fsh.AeroEnabled Then
+        If AeroEnabled Then
             If Fsh.Visible Then
                 IsLeaved = True
             End If
