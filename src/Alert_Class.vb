@@ -317,7 +317,7 @@ Public Class AeroToolTip
         ' Disabled after showing so one hover shows one tip.
         DelayTimer.Enabled = False
     End Sub
-    Dim IsLeaved As Boolean = True
+    Dim IsLeaved As Boolean
     ''' <summary>
     ''' IsLeaved separates a close caused by the mouse leaving from any other close. Only the other
     ''' closes restart the timer with RehowDelay, which shows the tip again while the pointer stays
