@@ -15,25 +15,15 @@ Public Class HyperAero
     Dim RealClose As Boolean
 #End Region
 #Region "Properties"
-    <Category("Animation"), Description("The speed of fade."), DefaultValue(80)>
     Public Property SpeedOfFade As Integer = 80
-    <Category("Animation"), Description("Window's opacity before Fade Animation."), DefaultValue(GetType(Double), "0")>
     Public Property BeforeFadeOpacity As Double = 0
-    <Category("Animation"), Description("Window's opacity after Animation finish."), DefaultValue(GetType(Double), "1")>
     Public Property RealOpacity As Double = 1
-    <Category("Sound"), Description("Mode of a sound that played on start."), DefaultValue(GetType(SoundMode), "InformationSound")>
     Public Property StartSoundMode As SoundMode = SoundMode.InformationSound
-    <Category("Animation"), Description("Value to add to Opacity (Speed Of Fade 2)"), DefaultValue(GetType(Double), "0.04")>
     Public Property SpeedOfFade2 As Double = 0.04
-    <Category("Animation"), Description("Value to remove from Opacity (Speed Of End Fade)"), DefaultValue(GetType(Double), "0.2")>
     Public Property SpeedOfEndFade As Double = 0.2
-    <Category("Aero"), Description("Sets Labels Glow Value."), DefaultValue(9)>
     Public Property GlowValue As Integer = 9
-    <Category("Aero"), Description("Is Aero Glass Enabled?"), DefaultValue(True)>
     Public Property AeroEnabled As Boolean = True
-    <Category("Sound"), Description("A sound for playing on start.")>
     Public Property CustomSound As IO.Stream
-    <Category("Sound"), Description("Location of a sound for playing on start."), DefaultValue("")>
     Public Property CustomSoundLocation As String
 #End Region
 #Region "New Only Vars"
