@@ -170,6 +170,7 @@ Public Class AeroToolTip
     Public Sub New()
         ' The timer starts off. MouseEnter and the reshow after a close are what start it.
         DelayTimer.Enabled = False
+        DelayTimer.Interval = ShowDelay
         If FrmHyperAero.RightToLeft = System.Windows.Forms.RightToLeft.Yes Then
             RightToLeft = True
         Else

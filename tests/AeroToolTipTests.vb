@@ -166,6 +166,12 @@ Public Class AeroToolTipTests
         Assert.Equal({500, 5000, 250}, {Tip.ShowDelay, Tip.EndDelay, Tip.RehowDelay})
         Tip.SpeedOfFade = 150
         Assert.Equal(99, Tip.SpeedOfFade)
+        ' A new tip waits its reported ShowDelay of 500 ms before the first show.
+        Dim Fresh As New AeroToolTip With {.StartSoundMode = ElroDor.Fixed.Forms.HyperAero.SoundMode.None}
+        Fresh.SetToolTip(Btn, "Text")
+        Btn.Hover()
+        Assert.False(WaitFor(Function() Shown() IsNot Nothing, 400))
+        Assert.True(WaitFor(Function() Shown() IsNot Nothing))
     End Sub
     <Fact>
     Sub LabelsGlowWhereAeroIsOn()
