@@ -137,9 +137,9 @@ Public Class AeroToolTip
         FrmHyperAero.StartSoundMode = StartSoundMode
         FrmHyperAero.RightToLeftLayout = RightToLeft
         If RightToLeft Then
-            Fsh.RightLeft = System.Windows.Forms.RightToLeft.Yes
+            Fsh.RightToLeft = System.Windows.Forms.RightToLeft.Yes
         Else
-            Fsh.RightLeft = System.Windows.Forms.RightToLeft.No
+            Fsh.RightToLeft = System.Windows.Forms.RightToLeft.No
         End If
         FrmHyperAero.BackColor = BackColor
         FrmHyperAero.ForeColor = ForeColor

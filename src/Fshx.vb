@@ -14,14 +14,6 @@ Public Class Fshx
     Public RealTop As Integer
 #End Region
 #Region "Properties"
-    Public Property RightLeft As RightToLeft
-        Get
-            Return RightToLeft
-        End Get
-        Set(value As RightToLeft)
-            RightToLeft = value
-        End Set
-    End Property
     Protected Overrides ReadOnly Property ShowWithoutActivation As Boolean
         Get
             Return True
