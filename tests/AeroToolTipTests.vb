@@ -51,7 +51,7 @@ Public Class AeroToolTipTests
         Next
     End Sub
 #End Region
-#Region "Jobs"
+#Region "Tests"
     <Fact>
     Sub TipOpensBelowThePointerAfterShowDelay()
         Dim Sound As New SoundStream
@@ -187,8 +187,6 @@ Public Class AeroToolTipTests
             Assert.True(Enumerable.Range(0, L1.Width * 6).Any(Function(I) Drawn.GetPixel(I Mod L1.Width, I \ L1.Width).GetBrightness < L1.BackColor.GetBrightness - 0.1))
         End Using
     End Sub
-#End Region
-#Region "Rules"
     <Fact>
     Sub ShowFollowsImageRightToLeftAndSoundSettings()
         Dim Sound As New SoundStream
